@@ -317,14 +317,15 @@ DealError:
 		On Error GoTo DealError
 
 		If Left(sName, 1) = "\" Then sName = Mid(sName, 2)
-		' Only the User prefix is stripped here. Any other name, including one starting with
-		' Machine\, is removed from the machine settings exactly as given.
+		' A leading User\ or Machine\ selects the store and is stripped. Any other name is removed
+		' from the machine settings exactly as given.
 		If UCase(Left(sName, InStr(sName & "\", "\") - 1)) = "USER" Then
 			sName = Mid(sName, InStr(sName & "\", "\") + 1)
 			xUserSettings.Remove(sName)
 			My.Computer.FileSystem.WriteAllText(gUserFile, xUserSettings.OuterXml, False)
 
 		Else
+			If UCase(Left(sName, InStr(sName & "\", "\") - 1)) = "MACHINE" Then sName = Mid(sName, InStr(sName & "\", "\") + 1)
 			xMachineSettings.Remove(sName)
 			My.Computer.FileSystem.WriteAllText(gMachineFile, xMachineSettings.OuterXml, False)
 
