@@ -318,16 +318,20 @@ DealError:
 
 		If Left(sName, 1) = "\" Then sName = Mid(sName, 2)
 		' A leading User\ or Machine\ selects the store and is stripped. Any other name is removed
-		' from the machine settings exactly as given.
+		' from the user settings exactly as given, where SaveSetting put it.
 		If UCase(Left(sName, InStr(sName & "\", "\") - 1)) = "USER" Then
 			sName = Mid(sName, InStr(sName & "\", "\") + 1)
 			xUserSettings.Remove(sName)
 			My.Computer.FileSystem.WriteAllText(gUserFile, xUserSettings.OuterXml, False)
 
-		Else
-			If UCase(Left(sName, InStr(sName & "\", "\") - 1)) = "MACHINE" Then sName = Mid(sName, InStr(sName & "\", "\") + 1)
+		ElseIf UCase(Left(sName, InStr(sName & "\", "\") - 1)) = "MACHINE" Then
+			sName = Mid(sName, InStr(sName & "\", "\") + 1)
 			xMachineSettings.Remove(sName)
 			My.Computer.FileSystem.WriteAllText(gMachineFile, xMachineSettings.OuterXml, False)
+
+		Else
+			xUserSettings.Remove(sName)
+			My.Computer.FileSystem.WriteAllText(gUserFile, xUserSettings.OuterXml, False)
 
 		End If
 		Exit Sub
@@ -393,15 +397,15 @@ DealError:
 		DealError(Err.Description & "  @  Common.GetHex")
 		Exit Function
 	End Function
-    Public Function GetHex(ByVal Bytes() As Byte, Optional ByVal iStart As Integer = 1, Optional ByVal iLength As Integer = 0) As String
+    Public Function GetHex(ByVal Bytes() As Byte, Optional ByVal iStart As Integer = 0, Optional ByVal iLength As Integer = 0) As String
 
         On Error GoTo DealError
         Dim i As Integer
 
         GetHex = ""
-        ' With the defaults, iStart=1 skips index 0 and iLength=UBound covers the rest. For 4
-        ' bytes that is indices 1 to 3.
-        If iLength = 0 Then iLength = UBound(Bytes)
+        ' iStart is a zero-based index. With iLength=0 the dump runs from iStart to the last byte,
+        ' so the defaults dump the whole array.
+        If iLength = 0 Then iLength = UBound(Bytes) + 1 - iStart
         For i = iStart To iStart + iLength - 1
             GetHex = GetHex & Right("0" & Hex(Bytes(i)), 2) & " "
         Next
@@ -543,15 +547,14 @@ DealError:
         On Error GoTo DealError
         Dim NeedComma As Boolean
 
-        ' Runs of letters and digits are kept and separated by single commas. NeedComma starting
-        ' True only helps when the text starts with a letter or digit: "ab  cd" gives "AB,CD", but
-        ' " x" gives ",X".
+        ' Runs of letters and digits are kept and separated by single commas: "ab  cd" gives
+        ' "AB,CD" and " x" gives "X".
         WordsOnly = ""
         txt = UCase(txt)
         NeedComma = True
         Do While Len(txt) > 0
             If InStr("ABCDEFGHIJKLMNOPQRSTUVWXYZ1234567890", Left(txt, 1)) Then
-                If Not NeedComma Then WordsOnly = WordsOnly & ","
+                If Not NeedComma And Len(WordsOnly) > 0 Then WordsOnly = WordsOnly & ","
                 WordsOnly = WordsOnly & Left(txt, 1)
                 NeedComma = True
             Else
@@ -577,6 +580,7 @@ DealError:
         ' within each call.
         SyncLock (mrDebug)
 
+            If System.IO.File.Exists(sFileMode) Then If FileLen(sFileMode) > 20 * 1000 * 1000 Then Kill(sFileMode)
             If (oStream Is Nothing) Then
                 oStream = New System.IO.StreamWriter(sFileMode, True)
                 If oStream Is Nothing Then
@@ -590,7 +594,6 @@ DealError:
             If Len(sText2) > 0 Then sText1 = sText1 & vbTab & sText2
             If Len(sText3) > 0 Then sText1 = sText1 & vbTab & sText3
             If Len(sText4) > 0 Then sText1 = sText1 & vbTab & sText4
-            If System.IO.File.Exists("c:\ucdiag.log") Then If FileLen("c:\ucdiag.log") > 20 * 1000 * 1000 Then Kill("c:\ucdiag.log")
             oStream.WriteLine(Now() & "  " & sText1)
             oStream.Close()
 
