@@ -26,7 +26,6 @@ Module Common
 		Dim oWriter As New StreamWriter("c:\uc.log", True)
 		oWriter.WriteLine(Now() & "  " & errl)
 		oWriter.Close()
-		errl = errl
 
 	End Sub
 	Public Function GetGuid(Optional ByVal bRaw As Boolean = False) As String
@@ -212,7 +211,6 @@ DealError:
 
 		gUserFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & gAppName & "\Settings.xml"
 		If System.IO.File.Exists(gUserFile) Then
-			sText = ""
 			sText = My.Computer.FileSystem.ReadAllText(gUserFile)
 			xUserSettings = UCDatabase.StringToPacket(sText)
 
