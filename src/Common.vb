@@ -527,7 +527,7 @@ DealError:
             ' Each of . ( ) + is kept only when the next non-space character in the following 10
             ' is a digit. The appended "x" makes an empty tail fail the test. With AllowSpace,
             ' "(555) 12" stays "(555) 12".
-            If CBool(AllowSpace) And InStr(".()+", Left(txt, 1)) And CBool(InStr("0123456789", Left(Trim(Mid(txt, 2, 10)) & "x", 1))) Then DigitsOnly = DigitsOnly & Left(txt, 1)
+            If AllowSpace And InStr(".()+", Left(txt, 1)) And CBool(InStr("0123456789", Left(Trim(Mid(txt, 2, 10)) & "x", 1))) Then DigitsOnly = DigitsOnly & Left(txt, 1)
             ' Spaces are collapsed to one, and none is added before the first kept character.
             If AllowSpace And Left(txt, 1) = " " And Right(" " & DigitsOnly, 1) <> " " Then DigitsOnly = DigitsOnly & " "
             txt = Mid(txt, 2)
