@@ -571,19 +571,19 @@ DealError:
     Friend Sub DiagnosticsOutput(ByVal sText1 As String, Optional ByVal sText2 As String = "", Optional ByVal sText3 As String = "", Optional ByVal sText4 As String = "")
 
         On Error Resume Next
-        Static sFileMode As String = "c:\ucdiag.log"
+        Static sLogFile As String = "c:\ucdiag.log"
         Dim oStream As System.IO.StreamWriter = Nothing
 
         ' Callers on different threads write one line at a time. The writer is opened and closed
         ' within each call.
         SyncLock (mrDebug)
 
-            If System.IO.File.Exists(sFileMode) Then If FileLen(sFileMode) > 20 * 1000 * 1000 Then Kill(sFileMode)
+            If System.IO.File.Exists(sLogFile) Then If FileLen(sLogFile) > 20 * 1000 * 1000 Then Kill(sLogFile)
             If (oStream Is Nothing) Then
-                oStream = New System.IO.StreamWriter(sFileMode, True)
+                oStream = New System.IO.StreamWriter(sLogFile, True)
                 If oStream Is Nothing Then
-                    sFileMode = My.Computer.FileSystem.SpecialDirectories.Temp & "\ucdiag.log"
-                    oStream = New System.IO.StreamWriter(sFileMode, True)
+                    sLogFile = My.Computer.FileSystem.SpecialDirectories.Temp & "\ucdiag.log"
+                    oStream = New System.IO.StreamWriter(sLogFile, True)
                 End If
             End If
 
